@@ -458,7 +458,7 @@ Public Class MSSqlServer
     Public Property IDFieldName As String Implements IDBStoredProc.IDFieldName
     Public Property IDFieldValue As Long Implements IDBStoredProc.IDFieldValue
     Public Property TimeStampFieldName As String Implements IDBStoredProc.TimeStampFieldName
-    Public Property TimeStampFieldValue As Object
+    Public Property TimeStampFieldValue As Object Implements IDBStoredProc.TimeStampFieldValue
 
     Public ReadOnly Property NeedIDFieldValue() As Boolean Implements IDBStoredProc.NeedIDFieldValue
       Get
