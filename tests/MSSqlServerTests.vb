@@ -59,7 +59,7 @@ Public Class MSSqlServerTests
   Public Sub OpenDBConn_OpensFromDBParams()
     Using Conn = Db.OpenDBConn(Params())
       Assert.Equal(ConnectionState.Open, Conn.State)
-      Assert.Equal(1L, Db.ExecuteScalar("SELECT 1", Conn))
+      Assert.Equal(Of Object)(1L, Db.ExecuteScalar("SELECT 1", Conn))
     End Using
   End Sub
 
@@ -92,17 +92,18 @@ Public Class MSSqlServerTests
   Public Sub ExecStoredProcedure_CopiesOutputIdAndTimestampBack()
     Using Conn = NewTable("Proc", 1, 2)
       Dim Proc = AddProc(Conn, "Proc", "Bob")
-      Assert.Equal(1, Db.ExecStoredProcedure(Proc, Conn, MSSqlServer.ReturnValueType.None))
+      Assert.Equal(Of Object)(1, Db.ExecStoredProcedure(Proc, Conn, MSSqlServer.ReturnValueType.None))
       Assert.Equal(3L, Proc.IDFieldValue)
-      Assert.Equal(Db.ExecuteScalar("SELECT TS FROM Proc WHERE Name = 'Bob'", Conn), Proc.TimeStampFieldValue)
-      Assert.Equal(8, CType(Proc.TimeStampFieldValue, Byte()).Length)
+      Dim Stamp As Byte() = Proc.TimeStampFieldValue
+      Assert.Equal(8, Stamp.Length)
+      Assert.Equal(Of Byte())(Db.ExecuteScalar("SELECT TS FROM Proc WHERE Name = 'Bob'", Conn), Stamp)
     End Using
   End Sub
 
   <Fact>
   Public Sub ExecStoredProcedure_ScalarGivesFirstValue_ReaderGivesRows()
     Using Conn = NewTable("Modes", 5)
-      Assert.Equal(5L, Db.ExecStoredProcedure(AddProc(Conn, "Modes", "A"), Conn, MSSqlServer.ReturnValueType.Scalar))
+      Assert.Equal(Of Object)(5L, Db.ExecStoredProcedure(AddProc(Conn, "Modes", "A"), Conn, MSSqlServer.ReturnValueType.Scalar))
       Using Reader As SqlDataReader = Db.ExecStoredProcedure(AddProc(Conn, "Modes", "B"), Conn, MSSqlServer.ReturnValueType.Reader)
         Dim Names As New List(Of String)
         While Reader.Read() : Names.Add(Reader("Name")) : End While
@@ -209,7 +210,7 @@ Public Class MSSqlServerTests
   <Fact>
   Public Sub ExecuteScalar_GivesFirstValue()
     Using Conn = NewTable("Scalar", 1, 2, 3)
-      Assert.Equal(3L, Db.ExecuteScalar("SELECT COUNT(*) FROM Scalar", Conn))
+      Assert.Equal(Of Object)(3L, Db.ExecuteScalar("SELECT COUNT(*) FROM Scalar", Conn))
     End Using
   End Sub
 
