@@ -25,9 +25,9 @@ Public Class MSSqlServer
   ''' string or an unreachable server throws here from Open.
   ''' </summary>
   Public Function OpenDBConn(ConnectionString As String) As SqlConnection
-    Dim cnt As New SqlConnection(ConnectionString)
-    cnt.Open()
-    Return cnt
+    Dim DBConn As New SqlConnection(ConnectionString)
+    DBConn.Open()
+    Return DBConn
   End Function
 
   ''' <summary>
@@ -273,8 +273,8 @@ Public Class MSSqlServer
     ' Runs the procedure through ExecStoredProcedure in Reader mode with a 360 second timeout, so
     ' output ID and timestamp values are copied onto SPProperty the same way; DBConn stays open
     ' after the reader is closed.
-    Using d As SqlDataReader = ExecStoredProcedure(SPProperty, DBConn, ReturnValueType.Reader, 360)
-      GetDataTable.Load(d)
+    Using Reader As SqlDataReader = ExecStoredProcedure(SPProperty, DBConn, ReturnValueType.Reader, 360)
+      GetDataTable.Load(Reader)
     End Using
     GetDataTable.EndLoadData()
 
