@@ -408,7 +408,7 @@ Public Class MSSqlServer
 
 #End Region
 
-#Region " IDBParams2 "
+#Region " DBParams "
 
   ''' <summary>
   ''' Builds a SQL Server login connection string from the four properties once per instance and
