@@ -129,7 +129,6 @@ Public Class MSSqlServer
       If Parameters.Count > 0 Then
         Cmd.Parameters.AddRange(Parameters.ToArray)
       End If
-      Parameters = Nothing
 
       'Esegue la SP
       Select Case ReturnValueType
@@ -587,7 +586,7 @@ Public Class MSSqlServer
 
       If _ParamNames.Length > 0 Then
         For PosIDX As Int32 = 0 To _ParamNames.GetUpperBound(0)
-          If Not _ParamValues(PosIDX) Is Nothing AndAlso _ParamValues(PosIDX).GetType.FullName = GetType(String).FullName Then
+          If TypeOf _ParamValues(PosIDX) Is String Then
 
             p = CreateParameter(_ParamNames(PosIDX), DbType.AnsiString, CType(_ParamValues(PosIDX), String).Length, _ParamValues(PosIDX))
 
